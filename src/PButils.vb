@@ -3,6 +3,7 @@ Option Explicit On
 Imports System.IO
 Imports VB = Microsoft.VisualBasic
 Imports VB6 = Microsoft.VisualBasic.Compatibility.VB6
+Imports Microsoft.VisualBasic.DateAndTime 'Day() here is the date function, not System.Windows.Forms.Day
 
 Module PButils
     Public Structure pt2d
@@ -113,7 +114,9 @@ Module PButils
     Public Declare Function GetWindowTextLength Lib "USER32" Alias "GetWindowTextLengthA" (ByVal hwnd As Integer) As Integer
     Public Declare Function SetForegroundWindow Lib "USER32" (ByVal hwnd As Integer) As Integer
     Public Declare Function GetWindow Lib "USER32" (ByVal hwnd As Integer, ByVal wCmd As Integer) As Integer
-    Public Declare Function GetTickCount Lib "kernel32" () As Integer
+    Public Function GetTickCount() As Integer
+        GetTickCount = Environment.TickCount
+    End Function
     Public Declare Function GetWindowDC Lib "USER32" (ByVal hwnd As Integer) As Integer
     Public Declare Function GetDlgItem Lib "USER32" (ByVal hDlg As Integer, ByVal nIDDlgItem As Integer) As Integer
     Private Declare Function SetWindowText Lib "USER32" Alias "SetWindowTextA" (ByVal hwnd As Integer, ByVal lpString As String) As Integer
@@ -1427,6 +1430,28 @@ eh:
             EncodePassword = EncodePassword & Chr(Asc(Mid(strStraight, i, 1)) - Val(Mid(Seed, i, 1)))
         Next
     End Function
+    ''' <summary>
+    ''' A value from the registry: hive &amp;H80000001 is the current user, &amp;H80000002 the machine; ""
+    ''' when the key or the value is absent.
+    ''' </summary>
+    Public Function ReadRegistry(ByVal hive As Integer, ByVal strValueName As String, ByVal strKeyPath As String) As String
+        Dim rkHive As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser
+        If hive = &H80000002 Then rkHive = Microsoft.Win32.Registry.LocalMachine
+        Dim rk As Microsoft.Win32.RegistryKey = rkHive.OpenSubKey(strKeyPath)
+        ReadRegistry = ""
+        If Not rk Is Nothing Then ReadRegistry = CStr(rk.GetValue(strValueName, ""))
+    End Function
+    ''' <summary>
+    ''' Starts the program with the arguments and, unless bAsync, waits for it to end.
+    ''' </summary>
+    Public Sub StartNewApp(ByVal strExe As String, ByVal strArgs As String, ByVal bShowWindow As Boolean, ByVal bMaximised As Boolean, ByVal bAsync As Boolean)
+        Dim psi As New ProcessStartInfo(strExe, strArgs)
+        psi.UseShellExecute = False
+        If Not bShowWindow Then psi.WindowStyle = ProcessWindowStyle.Hidden
+        If bMaximised Then psi.WindowStyle = ProcessWindowStyle.Maximized
+        Dim p As Process = Process.Start(psi)
+        If Not bAsync Then p.WaitForExit()
+    End Sub
     Public Function CommaList(ParamArray args() As Object) As String
         Dim arg As Object
         On Error GoTo eh

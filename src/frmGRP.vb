@@ -980,11 +980,26 @@ Retry:
 
     End Function
 
+    ''' <summary>
+    ''' A style row is one [LAYERS] entry of the styling, split by tab: layer, insert colour, line
+    ''' colour, area colour, hatched, spot, skip. Rows are lstStyles indexes.
+    ''' </summary>
     Private Function grdStyles_get_TextMatrix(ByVal iRow As Integer, ByVal iCol As Integer) As String
-        Return ""
+        If iRow < 0 Or iRow >= lstStyles.Count Then Return ""
+        Return GenericExtractField(iCol, lstStyles(iRow), vbTab)
     End Function
 
+    ''' <summary>
+    ''' The first row from iRow whose column iCol holds sLayer (b1: case counts, b2: the whole text),
+    ''' or -1.
+    ''' </summary>
     Private Function grdStyles_get_FindRow(ByVal sLayer As String, ByVal iRow As Integer, ByVal iCol As Integer, ByVal b1 As Boolean, ByVal b2 As Boolean) As String
+        Dim sCell As String
+        For i As Integer = iRow To lstStyles.Count - 1
+            sCell = grdStyles_get_TextMatrix(i, iCol)
+            If Not b1 Then sCell = UCase(sCell) : sLayer = UCase(sLayer)
+            If sCell = sLayer Or (Not b2 And Mid(sCell, 1, Len(sLayer)) = sLayer) Then Return i
+        Next
         Return -1
     End Function
     Private Sub SetupMakeAndFeatureCode(ByRef myFig As VDProLib5.vdFigure, ByVal inxBKStyle As Integer, ByRef mmHeader As mmHeader_type, ByRef bSkip As Boolean)
@@ -1642,6 +1657,9 @@ skiprec:
         Dim f As Short
         Dim natostr As String
         Dim writeboot As Boolean
+        f = PBOpen(TMPdir & "\VDFreport.txt", 4, True)
+        PrintLine(f, ShortTime(Now) & " " & sMsg)
+        FileClose(f)
     End Sub
 
     Private Function ContainsHoleMarker(ByRef strVDF As String) As Boolean

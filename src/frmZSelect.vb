@@ -166,7 +166,7 @@ CancelClicked:
         ConvertDWGtoVDF = True
     End Function
 
-    Private Sub RunAndPauseEsriConvertor(ByRef strFile As String, ByRef strVDF As String, ByRef iMode As Short)
+    Friend Sub RunAndPauseEsriConvertor(ByRef strFile As String, ByRef strVDF As String, ByRef iMode As Short)
         Dim strCmd As String = ""
         Dim strEXE As String = ""
         Dim sLogFile As String
@@ -265,7 +265,7 @@ CancelClicked:
 
     Private Sub AddLogEntry(ByRef sMsg As String)
         Dim sLogFile As String, iFile As Short
-        sLogFile = "C:\temp\VDFreport.txt"
+        sLogFile = TMPdir & "\VDFreport.txt"
 		' The file is opened and closed for every entry, so lines written before the process is
 		' killed in btnGo_Click are already on disk.
 		iFile = PBOpen(sLogFile, 4, True)
@@ -581,8 +581,8 @@ CancelClicked:
             End If
         End If
 
-		' Only MXD, LYR and SWD sources are converted here. Every other extension goes straight to
-		' "Complete".
+		' MXD, LYR and SWD sources go through the ESRI converter; any other source (a VDF passes
+		' straight through) is converted by ConvertGISFiles.
 		If strSourceExt = "MXD" Or strSourceExt = "LYR" Or strSourceExt = "SWD" Then
             ' Mode 2 asks the converter for GRP output. The VDF files found beside the target are
             ' then each packaged into their own folder.
@@ -592,6 +592,8 @@ CancelClicked:
             End If
             sVDF = ExtensionChange(txttarget.Text, "VDF")
             ConvertCADFiles(sVDF, True, True)
+        Else
+            ConvertGISFiles()
         End If
         Text = "Complete"
         PauseForSecs(1)
@@ -643,11 +645,12 @@ CancelClicked:
 	Private Sub Command2_Click()
 	End Sub
 	
-	Private Sub frmZSelect_Activated(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles Me.Activated
+	Private Sub frmZSelect_Activated(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles Me.Activated, Me.Shown
 
 
-        ' A command line starting with GO runs the conversion on first activation. gsCommand is
-        ' cleared first so that later activations do not repeat it.
+        ' A command line starting with GO runs the conversion on first activation, or on first
+        ' showing where no window manager activates the form. gsCommand is cleared first so that
+        ' later activations do not repeat it.
         If Mid(gsCommand, 1, 2) = "GO" Then
             gsCommand = ""
             iQuiet = True
@@ -715,6 +718,13 @@ quit:
 		ExtractCommandLineArgument = strBuild
 		
 	End Function
+
+    Private Sub btnStyleSerach_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles btnStyleSerach.Click
+        Dim strFile As String
+        strFile = SelectFile("Background Styling|*.BSF", directorynameonly(txtStyling.Text), True)
+        If strFile = "" Then Exit Sub
+        txtStyling.Text = strFile
+    End Sub
 
     Private Sub tstLog_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles tstLog.Click
         Call AddLogEntry("Test")

@@ -542,9 +542,10 @@ Module modGISexporter
             ElseIf Mid(Command, 1, 6) = "SELECT" Then
                 Dim frm As New frmZSelect
                 If gbRunMin Then
-                    frmZSelect.WindowState = FormWindowState.Minimized
+                    frm.WindowState = FormWindowState.Minimized
                     frm.Show()
-                    frmZSelect.Text = "BKGND Loading.."
+                    frm.Text = "BKGND Loading.."
+                    Application.Run(frm)
                 Else
                     frm.ShowDialog()
                 End If
@@ -557,6 +558,10 @@ Module modGISexporter
                 ' file.
                 SELdir = ExtensionChange(Command, "")
                 PBmkdir(SELdir)
+                ' The drawing's file properties and photo links come through frmGRP's drawing control.
+                frmGRP.VD.ActiveDocument.Open(SELdfile, 0, 0)
+                ExamineProperties(frmGRP.VD.ActiveDocument.FileProperties)
+                ExtractHotlinks(frmGRP.VD, directorynameonly(SELdfile), jfn(SELdfile), SELdir)
 
                 If Not (gstrSourceUserProj = "") Then
                     Dim strArchDIR As String, strArchPROJ As String

@@ -17,9 +17,9 @@ Module modGRPfuncs
     ''' one member. This module fills only x and y.
     ''' </summary>
     Structure PMPgroup
-        <VBFixedString(40), MarshalAs(UnmanagedType.ByValArray, SizeConst:=40)> Public wszName() As Char
+        <VBFixedString(40)> Public wszName As String
         Public type As Short
-        <VBFixedString(6), MarshalAs(UnmanagedType.ByValArray, SizeConst:=6)> Public unused() As Char
+        <VBFixedString(6)> Public unused As String
         Dim min As pt3d 'x,y,z 
         Dim max As pt3d 'x,y,z
     End Structure
@@ -51,7 +51,7 @@ Module modGRPfuncs
                 .max.x = -9999999999.0#
                 .max.y = -9999999999.0#
                 .type = 0
-                .wszName = "".ToCharArray
+                .wszName = ""
             End With
             FilePut(gfIndex, finPMP)
         End If
@@ -143,7 +143,7 @@ Module modGRPfuncs
                 ' in the uppercased path, so a name such as DATA.PMM also matches the A.PMM pass.
                 If (tmp = 1 And InStr(sTestFile, "A.PMM") > 0) Or (tmp = 2 And InStr(sTestFile, "T.PMM") > 0) Or (tmp = 3 And (InStr(sTestFile, "L.PMM") > 0 Or InStr(sTestFile, "R.PMM") > 0)) Then
                     'addgroup into group file
-                    gfIndex = PBOpen(sTestFile, 64, True)
+                    gfIndex = PBOpen(sLatestDirectory & "\" & sf, 64, True)
                     FileGet(gfIndex, sGrpdtl)
                     FileClose(gfIndex)
                     With sGrpdtl
@@ -236,7 +236,7 @@ Module modGRPfuncs
             ' And is bitwise here. The comparison gives -1 or 0, so the test is nonzero only for
             ' directories whose name does not start with a dot.
             If GetAttr(strPath & "\" & sf) And FileAttribute.Directory And Mid(sf, 1, 1) <> "." Then
-                FixLongPaths(UCase(strPath) & "\" & sf & "\" & sf & ".GRP")
+                FixLongPaths(strPath & "\" & sf & "\" & sf & ".GRP")
             End If
             sf = Dir()
         Loop
@@ -288,7 +288,7 @@ Module modGRPfuncs
             If GetAttr(DestinDir & "\" & sf) And FileAttribute.Directory And Mid(sf, 1, 1) <> "." Then
                 ' Each subfolder is expected to hold a group file named after it. That file's
                 ' record 1 total becomes one entry of type 6.
-                sTestFile = UCase(DestinDir) & "\" & sf & "\" & sf & ".GRP"
+                sTestFile = DestinDir & "\" & sf & "\" & sf & ".GRP"
                 If PBfileexist(sTestFile) > 0 Then
                     'addgroup into group file
                     gfIndex = PBOpen(sTestFile, 64, True)
@@ -383,7 +383,7 @@ Module modGRPfuncs
     ''' length. A bag holds all these records first, then the file data.
     ''' </summary>
     Structure binBag_type
-        <VBFixedString(20), MarshalAs(UnmanagedType.ByValArray, SizeConst:=20)> Dim strFile() As Char
+        <VBFixedString(20)> Dim strFile As String
         Dim fStart As Integer
         Dim fLen As Integer
     End Structure
@@ -469,7 +469,7 @@ lb:
                 FileIndex = PBOpen(strfolder & "\" & strFileToAdd, 64, True)
 
                 ' The Chr(0) lets UnGroupBag find where the name ends inside the 20-char field.
-                Bagdtl.strFile = (Mid(strFileToAdd, 1, Len(strFileToAdd)) & Chr(0)).ToCharArray
+                Bagdtl.strFile = Mid(strFileToAdd, 1, Len(strFileToAdd)) & Chr(0)
                 ' fStart is a zero-based byte offset, taken as the bag length before appending.
                 ' UnGroupBag adds 1 because Seek is one-based.
                 Bagdtl.fStart = LOF(BagIndex)
@@ -508,12 +508,13 @@ lb:
 
         strFileToAdd = GetBagName(strfolder)
         BagIndex = PBOpen(strFileToAdd, 64, True)
-        ' There is no stored entry count. The loop stops at the first record whose name is empty
-        ' or has no Chr(0), so after the last directory slot it reads the start of the packed data
-        ' as if it were a record.
+        ' There is no stored entry count: the directory runs up to the first file's data, whose
+        ' offset the first record holds. A record whose name is empty or has no Chr(0) also ends it.
+        Dim lDirEnd As Integer
         Do
             Seek(BagIndex, index * Len(Bagdtl) + 1)
             FileGet(BagIndex, Bagdtl)
+            If index = 0 Then lDirEnd = Bagdtl.fStart
             idotpos = InStr(Bagdtl.strFile, Chr(0))
             If idotpos < 2 Then Exit Do
             If idotpos > 0 Then
@@ -530,7 +531,7 @@ lb:
                 FileClose(FileIndex)
             End If
             index = index + 1
-        Loop
+        Loop Until index * Len(Bagdtl) >= lDirEnd
         FileClose(BagIndex)
         If bDelete Then PBkill(strFileToAdd)
     End Sub

@@ -42,7 +42,7 @@ Module modGRPstyling
     ''' Each entry is the item text then a comma and True or False, as SaveMobileAttributes writes
     ''' it; True reselects the item.
     ''' </summary>
-    Public Sub LoadMobileAttributes(ByRef strFile As String, ByRef lstOptimisedXprops As ListBox)
+    Public Sub LoadMobileAttributes(ByRef strFile As String, ByRef lstOptimisedXprops As CheckedListBox)
         Dim strLayer As String
         Dim i As Short
 
@@ -56,20 +56,20 @@ Module modGRPstyling
             If strLayer = "" Then Exit Sub
 
             lstOptimisedXprops.Items.Add(PButils.ef(0, strLayer))
-            If ef(1, strLayer) = "True" Then lstOptimisedXprops.SetSelected(lstOptimisedXprops.Items.Count - 1, True)
+            If ef(1, strLayer) = "True" Then lstOptimisedXprops.SetItemChecked(lstOptimisedXprops.Items.Count - 1, True)
 
             i = i + 1
 
         Loop Until False
     End Sub
 
-    Public Sub SaveMobileAttributes(ByRef strFile As String, ByRef lstOptimisedXprops As ListBox)
+    Public Sub SaveMobileAttributes(ByRef strFile As String, ByRef lstOptimisedXprops As CheckedListBox)
         Dim strLayer As String
         Dim i As Short
 
         ' Keys are written from 1 to match the numbering the load routine reads back.
         For i = 0 To lstOptimisedXprops.Items.Count - 1
-            strLayer = GetItemString(lstOptimisedXprops, i) & "," & lstOptimisedXprops.GetSelected(i)
+            strLayer = GetItemString(lstOptimisedXprops, i) & "," & lstOptimisedXprops.GetItemChecked(i)
             SetINI("MOBILEATTRIBS", i + 1, strLayer, strFile)
         Next
     End Sub
@@ -78,7 +78,7 @@ Module modGRPstyling
     ''' <summary>
     ''' Same entry format and numbering as LoadMobileAttributes, under the ANNOTATIONS section.
     ''' </summary>
-    Public Sub LoadAnnotations(ByRef strFile As String, ByRef lstAnnotationFields As ListBox)
+    Public Sub LoadAnnotations(ByRef strFile As String, ByRef lstAnnotationFields As CheckedListBox)
         Dim strLayer As String
         Dim i As Short
 
@@ -92,19 +92,19 @@ Module modGRPstyling
             If strLayer = "" Then Exit Sub
 
             lstAnnotationFields.Items.Add(PButils.ef(0, strLayer))
-            If ef(1, strLayer) = "True" Then lstAnnotationFields.SetSelected(lstAnnotationFields.Items.Count - 1, True)
+            If ef(1, strLayer) = "True" Then lstAnnotationFields.SetItemChecked(lstAnnotationFields.Items.Count - 1, True)
 
             i = i + 1
 
         Loop Until False
     End Sub
 
-    Public Sub SaveAnnotations(ByRef strFile As String, ByRef lstAnnotationFields As ListBox)
+    Public Sub SaveAnnotations(ByRef strFile As String, ByRef lstAnnotationFields As CheckedListBox)
         Dim strLayer As String
         Dim i As Short
 
         For i = 0 To lstAnnotationFields.Items.Count - 1
-            strLayer = GetItemString(lstAnnotationFields, i) & "," & lstAnnotationFields.GetSelected(i)
+            strLayer = GetItemString(lstAnnotationFields, i) & "," & lstAnnotationFields.GetItemChecked(i)
             SetINI("ANNOTATIONS", i + 1, strLayer, strFile)
         Next
     End Sub
@@ -205,7 +205,7 @@ Module modGRPstyling
     ''' Only selected list items are looked up, in list order; fields the figure lacks are skipped,
     ''' so an empty string means nothing to label.
     ''' </summary>
-    Public Function GetXpropValues(ByRef myFig As VDProLib5.vdFigure, ByRef lst As ListBox) As String
+    Public Function GetXpropValues(ByRef myFig As VDProLib5.vdFigure, ByRef lst As CheckedListBox) As String
         Dim myProp As VDProLib5.vdXProperty
         Dim i As Short
         Dim strT As String = ""
@@ -213,7 +213,7 @@ Module modGRPstyling
         GetXpropValues = ""
 
         For i = 0 To lst.Items.Count - 1
-            If lst.GetSelected(i) Then
+            If lst.GetItemChecked(i) Then
 
                 myProp = myFig.XProperties.FindName(GetItemString(lst, i))
                 If myProp IsNot Nothing Then
