@@ -13,9 +13,10 @@ Friend Module TestSupport
         Directory.CreateDirectory(NewFolder)
     End Function
 
+    ''' <summary>A text file with Windows line ends.</summary>
     Sub WriteLines(ByVal sPath As String, ParamArray sLines() As String)
         Directory.CreateDirectory(GISinterpreter.directorynameonly(sPath))
-        File.WriteAllLines(sPath, sLines)
+        File.WriteAllText(sPath, String.Join(vbCrLf, sLines) & vbCrLf)
     End Sub
 
     ''' <summary>fm.ini in the folder with these lines, taken as Main takes it.</summary>
@@ -25,8 +26,12 @@ Friend Module TestSupport
         GISinterpreter.modGISexporter.TMPdir = sFolder
     End Sub
 
-    ''' <summary>Converts as frmZSelect.ConvertToGRP does: a frmGRP made, Start called, the form closed.</summary>
+    ''' <summary>
+    ''' Converts as frmZSelect.ConvertToGRP does: the target's folder made, a frmGRP made, Start
+    ''' called, the form closed.
+    ''' </summary>
     Sub Convert(ByVal sVDF As String, ByVal sTarget As String, Optional ByVal sStyling As String = "")
+        Directory.CreateDirectory(GISinterpreter.directorynameonly(sTarget))
         Dim frm As New GISinterpreter.frmGRP
         frm.Start(sVDF, sTarget, sStyling)
         frm.Close()
