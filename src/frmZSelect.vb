@@ -26,8 +26,8 @@ Friend Class frmZSelect
 			CommonDialogOpen.ShowDialog()
 			
 			CommonDialogSave.FileName = CommonDialogOpen.FileName
-			' return the file name showing
-			SelectFile = CommonDialogOpen.FileName
+			' return the file name showing, with the "\" the program's paths use (Mono's dialogs give "/")
+			SelectFile = Replace(CommonDialogOpen.FileName, "/", "\")
 		Else
 			' A "." in the start folder is taken to mean it holds a file path, which is split into
 			' folder and preselected name.
@@ -47,7 +47,7 @@ Friend Class frmZSelect
 			On Error GoTo 0
 			CommonDialogOpen.FileName = CommonDialogOpen.FileName
 			CommonDialogSave.FileName = CommonDialogOpen.FileName
-			SelectFile = CommonDialogOpen.FileName
+			SelectFile = Replace(CommonDialogOpen.FileName, "/", "\")
 		End If
 		
 		Exit Function

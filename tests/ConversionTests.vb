@@ -3,23 +3,6 @@ Imports System.IO
 ''' <summary>The conversion engine, frmGRP.Start, run as frmZSelect.ConvertToGRP runs it.</summary>
 Public Class ConversionTests
 
-    ''' <summary>A layered drawing with one of each kind of entity, at real-world coordinates.</summary>
-    Private Shared Function WriteDrawing(ByVal d As String) As String
-        WriteDrawing = d & "\roads.VDF"
-        WriteLines(WriteDrawing,
-            "# a layered drawing",
-            "PROPERTY|Source|C:\WF\User\Project\job.JOB",
-            "BLOCK|TREE", "CIRCLE|0|0,0|1|", "LINE|0|-1,0 1,0||", "ENDBLOCK",
-            "POLYLINE|ROADS|400000,300000 400100,300050 400500,300050|0",
-            "POLYLINE|BUILDINGS|400010,300010 400030,300010 400030,300030 400010,300030|1",
-            "LINE|ROADS|400200,300200 400250,300260||",
-            "POINT|SPOTS|400300,300300||",
-            "INSERT|TREES|400400,300400|TREE,2|",
-            "TEXT|NAMES|400050,300080|2.5,0,0,0,High Street|",
-            "CIRCLE|TREES|400600,300600|5|",
-            "ARC|TREES|400700,300700|10,0,1.5707963|")
-    End Function
-
     Private Shared Function Near(ByVal p As Double(), ByVal x As Double, ByVal y As Double) As Boolean
         Return Math.Abs(p(0) - x) < 0.05 And Math.Abs(p(1) - y) < 0.05
     End Function

@@ -13,11 +13,56 @@ Friend Module TestSupport
         Directory.CreateDirectory(NewFolder)
     End Function
 
+    ''' <summary>A layered drawing with one of each kind of entity, at real-world coordinates.</summary>
+    Function WriteDrawing(ByVal d As String) As String
+        WriteDrawing = d & "\roads.VDF"
+        WriteLines(WriteDrawing,
+            "# a layered drawing",
+            "PROPERTY|Source|C:\WF\User\Project\job.JOB",
+            "BLOCK|TREE", "CIRCLE|0|0,0|1|", "LINE|0|-1,0 1,0||", "ENDBLOCK",
+            "POLYLINE|ROADS|400000,300000 400100,300050 400500,300050|0",
+            "POLYLINE|BUILDINGS|400010,300010 400030,300010 400030,300030 400010,300030|1",
+            "LINE|ROADS|400200,300200 400250,300260||",
+            "POINT|SPOTS|400300,300300||",
+            "INSERT|TREES|400400,300400|TREE,2|",
+            "TEXT|NAMES|400050,300080|2.5,0,0,0,High Street|",
+            "CIRCLE|TREES|400600,300600|5|",
+            "ARC|TREES|400700,300700|10,0,1.5707963|")
+    End Function
+
     ''' <summary>A text file with Windows line ends.</summary>
     Sub WriteLines(ByVal sPath As String, ParamArray sLines() As String)
         Directory.CreateDirectory(GISinterpreter.directorynameonly(sPath))
         File.WriteAllText(sPath, String.Join(vbCrLf, sLines) & vbCrLf)
     End Sub
+
+    ''' <summary>The settings a user's fm.ini holds, with these lines added.</summary>
+    Function Settings(ByVal d As String, ParamArray sLines() As String) As String()
+        Return {"[GENERAL]", "ATPDirectory=" & d, "SymbolsDirectory=" & d, "TempDirectory=" & d & "\temp", "[ESRI]", "ARC10=0"}.Concat(sLines).ToArray()
+    End Function
+
+    ''' <summary>
+    ''' Runs the program as a user would, from a copy of its folder holding fm.ini with these lines;
+    ''' returns that folder once the program has ended.
+    ''' </summary>
+    Function RunProgram(ByVal sCommand As String, ParamArray sIniLines() As String) As String
+        RunProgram = NewFolder()
+        Dim sFrom As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "program")
+        For Each sFile As String In Directory.GetFiles(sFrom, "*", SearchOption.AllDirectories)
+            Dim sTo As String = RunProgram & "\" & sFile.Substring(sFrom.Length + 1)
+            Directory.CreateDirectory(Path.GetDirectoryName(sTo))
+            File.Copy(sFile, sTo)
+        Next
+        WriteLines(RunProgram & "\fm.ini", sIniLines)
+        Using p As Process = Process.Start(New ProcessStartInfo("mono", Chr(34) & RunProgram.Replace("\", "/") & "/GISinterpreter.exe" & Chr(34) & " " & String.Join(" ", sCommand.Split(" "c).Select(AddressOf Quoted))) With {.UseShellExecute = False})
+            Assert.True(p.WaitForExit(120000), "the program did not end")
+        End Using
+    End Function
+
+    ''' <summary>One word of the command, quoted as Mono reads a command line (backslash escapes).</summary>
+    Private Function Quoted(ByVal sArg As String) As String
+        Return Chr(34) & sArg.Replace("\", "\\").Replace(Chr(34), "\" & Chr(34)) & Chr(34)
+    End Function
 
     ''' <summary>fm.ini in the folder with these lines, taken as Main takes it.</summary>
     Sub UseSettings(ByVal sFolder As String, ParamArray sLines() As String)

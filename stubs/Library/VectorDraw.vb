@@ -17,9 +17,10 @@ Namespace VDProLib5
         Public Property Type As Integer = 1000
     End Class
 
-    Public Class vdXProperties
+    ''' <summary>A list of the drawing's things; For Each walks a copy, so they may change on the way.</summary>
+    Public MustInherit Class vdCollection(Of T)
         Implements IEnumerable
-        Friend ReadOnly Items As New List(Of vdXProperty)
+        Friend ReadOnly Items As New List(Of T)
 
         Public ReadOnly Property Count As Integer
             Get
@@ -27,18 +28,22 @@ Namespace VDProLib5
             End Get
         End Property
 
-        Default Public ReadOnly Property Item(ByVal Index As Integer) As vdXProperty
+        Default Public ReadOnly Property Item(ByVal Index As Integer) As T
             Get
                 Return Items(Index)
             End Get
         End Property
 
+        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return Items.ToArray().GetEnumerator()
+        End Function
+    End Class
+
+    Public Class vdXProperties
+        Inherits vdCollection(Of vdXProperty)
+
         Public Function FindName(ByVal Name As String) As vdXProperty
             Return Items.Find(Function(p) String.Equals(p.Name, Name, StringComparison.OrdinalIgnoreCase))
-        End Function
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return Items.GetEnumerator()
         End Function
     End Class
 
@@ -49,32 +54,20 @@ Namespace VDProLib5
     End Class
 
     Public Class vdLayers
-        Implements IEnumerable
-        Private ReadOnly m_Layers As New List(Of vdLayer)
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return m_Layers.Count
-            End Get
-        End Property
+        Inherits vdCollection(Of vdLayer)
 
         Public Function FindName(ByVal Name As String) As vdLayer
-            Return m_Layers.Find(Function(l) String.Equals(l.LayerName, Name, StringComparison.OrdinalIgnoreCase))
+            Return Items.Find(Function(l) String.Equals(l.LayerName, Name, StringComparison.OrdinalIgnoreCase))
         End Function
 
         Public Function Add(ByVal Name As String) As vdLayer
-            Dim lay As New vdLayer With {.LayerName = Name}
-            m_Layers.Add(lay)
-            Return lay
+            Add = New vdLayer With {.LayerName = Name}
+            Items.Add(Add)
         End Function
 
         Friend Function Safe(ByVal Name As String) As vdLayer
             Safe = FindName(Name)
             If Safe Is Nothing Then Safe = Add(Name)
-        End Function
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return m_Layers.GetEnumerator()
         End Function
     End Class
 
@@ -374,21 +367,8 @@ Namespace VDProLib5
     End Class
 
     Public Class vdEntities
-        Implements IEnumerable
+        Inherits vdCollection(Of vdFigure)
         Friend Doc As vdDocument
-        Friend ReadOnly Items As New List(Of vdFigure)
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return Items.Count
-            End Get
-        End Property
-
-        Default Public ReadOnly Property Item(ByVal Index As Integer) As vdFigure
-            Get
-                Return Items(Index)
-            End Get
-        End Property
 
         Friend Function Append(ByVal fig As vdFigure) As vdFigure
             fig.Doc = Doc
@@ -416,10 +396,6 @@ Namespace VDProLib5
             Return Append(pl)
         End Function
 
-        ''' <summary>Walks a copy, so the figures may be changed or moved on the way.</summary>
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return Items.ToArray().GetEnumerator()
-        End Function
     End Class
 
     Public Class vdBlock
@@ -449,18 +425,7 @@ Namespace VDProLib5
     End Class
 
     Public Class vdSelection
-        Implements IEnumerable
-        Friend ReadOnly Items As New List(Of vdFigure)
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return Items.Count
-            End Get
-        End Property
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return Items.GetEnumerator()
-        End Function
+        Inherits vdCollection(Of vdFigure)
     End Class
 
     Public Class vdSelections
