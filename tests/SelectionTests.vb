@@ -92,19 +92,47 @@ Public Class SelectionTests
         Assert.False(Directory.Exists(d & "\bg"))
     End Sub
 
+    ''' <summary>Clicks the ".." button and answers the file dialog it opens as a user would.</summary>
+    Private Shared Sub ChooseFile(ByVal btn As Button, ByVal sFile As String)
+        Dim tmr As New Timer With {.Interval = 300}
+        AddHandler tmr.Tick, Sub()
+                                 Dim dlg As Form = Application.OpenForms.Cast(Of Form).LastOrDefault(Function(f) f.Text = "Select File" Or f.Text = "Save File")
+                                 If dlg Is Nothing Then Exit Sub
+                                 tmr.Stop()
+                                 Dim ctls As New List(Of Control)(dlg.Controls.Cast(Of Control))
+                                 For i As Integer = 0 To Integer.MaxValue
+                                     If i >= ctls.Count Then Exit For
+                                     ctls.AddRange(ctls(i).Controls.Cast(Of Control))
+                                 Next
+                                 ctls.First(Function(c) c.GetType() Is GetType(ComboBox) And c.Text = "").Text = sFile
+                                 ctls.OfType(Of Button).First(Function(b) b.Text = "Open" Or b.Text = "Save").PerformClick()
+                             End Sub
+        tmr.Start()
+        btn.PerformClick()
+    End Sub
+
     <Fact>
-    Public Sub TakesTheTargetStylingAndFileListFromTheSource()
+    Public Sub BrowseButtonsFillTheirFields()
         Dim d As String = NewFolder()
         UseSettings(d)
         WriteLines(d & "\src\Style.BSF", "[LAYERS]")
         WriteLines(d & "\src\a.VDF") : WriteLines(d & "\src\b.VDF") : WriteLines(d & "\src\c.DXF")
+        WriteLines(d & "\other.BSF", "[LAYERS]")
+        Directory.CreateDirectory(d & "\bg")
         Using frm As New GISinterpreter.frmZSelect
+            frm.Show()
             frm.txttarget.Text = d & "\bg\old\old.GRP"
-            RunStep(frm, "AdjustTargetFolder", d & "\src\a.VDF")
-            RunStep(frm, "LoadMatchingFiles", d & "\src\a.VDF")
+            frm.chkAll.Checked = True
+            ' The dialogs answer with the machine's "/" paths.
+            ChooseFile(frm.btnBrowseSelect, (d & "\src\a.VDF").Replace("\", "/"))
+            Assert.Equal(d & "\src\a.VDF", frm.txtSource.Text)
             Assert.Equal(d & "\bg\a\a.GRP", frm.txttarget.Text)
             Assert.Equal(d & "\src\Style.BSF", frm.txtStyling.Text)
             Assert.Equal({"a.VDF", "b.VDF"}, frm.lstFiles.Items.Cast(Of String).OrderBy(Function(s) s))
+            ChooseFile(frm.btnBrowseSave, (d & "\bg\new.GRP").Replace("\", "/"))
+            Assert.Equal(d & "\bg\new.GRP", frm.txttarget.Text)
+            ChooseFile(frm.btnStyleSerach, (d & "\other.BSF").Replace("\", "/"))
+            Assert.Equal(d & "\other.BSF", frm.txtStyling.Text)
         End Using
     End Sub
 
