@@ -1,5 +1,8 @@
 Imports System.IO
 
+' The program keeps its settings and Dir() listings in shared state: one test at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' Folders, drawings and settings for the tests, and readers of the packages the program writes.
 ''' Paths are written with backslashes, as the program takes them (the tests run under
