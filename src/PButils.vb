@@ -290,7 +290,7 @@ Module PButils
     Public Const WM_LBUTTONDOWN As Integer = &H201
     Public Const WM_LBUTTONUP As Integer = &H202
     Public Const WM_COMMAND As Integer = &H111
-    Public Const WM_KEYDOWN As Integer = &H102
+    Public Const WM_KEYDOWN As Integer = &H100
     Public Const WM_CHAR As Integer = &H102
     Public Const WM_GETTEXTLENGTH As Integer = &HE
     Public Const WM_GETTEXT As Integer = &HD
@@ -317,6 +317,7 @@ Module PButils
     Public Function HowManyFilesLeft() As Short
         Dim hFiles(500) As Short
         Dim i As Short
+        HowManyFilesLeft = 500
         For i = 0 To 500
             hFiles(i) = PBOpen("c:\test.txt", pbRDONLY, False)
             If hFiles(i) = -1 Then
@@ -740,7 +741,7 @@ eh:
     Public Function asSecs(ByVal dRads As Double, Optional ByRef iDecimals As Short = 0) As Double
         Dim secs As Double
         secs = dRads * 180 * 60 * 60 / pi
-        asSecs = CDbl(VB6.Format(secs, "." & iDecimals))
+        asSecs = CDbl(VB6.Format(secs, "0." & StrDup(iDecimals, "0")))
     End Function
     Public Function asRads(ByVal ang As String) As Double
         Dim dDeg As Double
@@ -859,6 +860,7 @@ eh:
         delim = ","
         If fieldnum = 0 Then
             Lenef = InStr(1, str_Renamed, delim) - 1
+            If Lenef = -1 Then Lenef = Len(str_Renamed)
         Else
             Lenef = -1
             pos = 0
@@ -1009,12 +1011,12 @@ eh:
         n = Len(str_Renamed)
         RemoveDigits = ""
         For i = 1 To n
-            If Asc(Mid(str_Renamed, i, 1)) < 48 Or Asc(Mid(str_Renamed, i, 1)) > 58 Then RemoveDigits = RemoveDigits & Mid(str_Renamed, i, 1)
+            If Asc(Mid(str_Renamed, i, 1)) < 48 Or Asc(Mid(str_Renamed, i, 1)) > 57 Then RemoveDigits = RemoveDigits & Mid(str_Renamed, i, 1)
         Next i
     End Function
     Public Function isdigit(ByRef str_Renamed As String) As Boolean
         isdigit = True
-        If Asc(Mid(str_Renamed, 1, 1)) < 48 Or Asc(Mid(str_Renamed, 1, 1)) > 58 Then isdigit = False
+        If Asc(Mid(str_Renamed, 1, 1)) < 48 Or Asc(Mid(str_Renamed, 1, 1)) > 57 Then isdigit = False
     End Function
     Public Function isAlphaNum(ByRef str_Renamed As String) As Boolean
         isAlphaNum = False
@@ -1442,16 +1444,17 @@ eh:
         If Not rk Is Nothing Then ReadRegistry = CStr(rk.GetValue(strValueName, ""))
     End Function
     ''' <summary>
-    ''' Starts the program with the arguments and, unless bAsync, waits for it to end.
+    ''' Starts the program with the arguments and, unless bAsync, waits for it to end; returns its process.
     ''' </summary>
-    Public Sub StartNewApp(ByVal strExe As String, ByVal strArgs As String, ByVal bShowWindow As Boolean, ByVal bMaximised As Boolean, ByVal bAsync As Boolean)
+    Public Function StartNewApp(ByVal strExe As String, ByVal strArgs As String, ByVal bShowWindow As Boolean, ByVal bMaximised As Boolean, ByVal bAsync As Boolean) As Process
         Dim psi As New ProcessStartInfo(strExe, strArgs)
         psi.UseShellExecute = False
         If Not bShowWindow Then psi.WindowStyle = ProcessWindowStyle.Hidden
         If bMaximised Then psi.WindowStyle = ProcessWindowStyle.Maximized
         Dim p As Process = Process.Start(psi)
         If Not bAsync Then p.WaitForExit()
-    End Sub
+        Return p
+    End Function
     Public Function CommaList(ParamArray args() As Object) As String
         Dim arg As Object
         On Error GoTo eh
@@ -1491,6 +1494,7 @@ eh:
         i = GetWindowThreadProcessId(hwnd, appID)
         Dim ProcId As Integer = OpenProcess(PROCESS_ALL_ACCESS, 0, appID)
         i = TerminateProcess(ProcId, 0)
+        i = CloseHandle(ProcId)
     End Sub
     Function WildMatch(ByVal strString As String, ByVal strMultiPattern As String) As String
         Dim i As Short
@@ -1514,7 +1518,7 @@ eh:
             If bStartsWildcard = 0 And bEndsWildcard = 0 Then
                 If strString = strSinglePattern Then WildMatch = True
             ElseIf bStartsWildcard = 1 And bEndsWildcard = 0 Then
-                j = InStr(strString, strSinglePattern)
+                j = InStrRev(strString, strSinglePattern)
                 If j + Len(strSinglePattern) - 1 = Len(strString) Then WildMatch = True
             ElseIf bStartsWildcard = 0 And bEndsWildcard = 1 Then
                 If InStr(strString, strSinglePattern) = 1 Then WildMatch = True
@@ -1527,8 +1531,7 @@ EndLoop:
     End Function
     Public Function InDbg() As Boolean
         On Error Resume Next
-        Debug.Assert(True)
-        InDbg = Err.Number
+        InDbg = Debugger.IsAttached
         On Error GoTo 0
     End Function
     Public Function mk3dpt(ByRef x As Double, ByRef y As Double, ByRef z As Double) As pt3d

@@ -695,7 +695,7 @@ Retry:
                 mmHeader.inxFeatureCode = 23
             Case "a road"
                 mmHeader.inxFeatureCode = 24
-            Case "Minor road"  'B roads mess up
+            Case "minor road"
                 mmHeader.inxFeatureCode = 25
             Case "local street"
                 mmHeader.inxFeatureCode = 26

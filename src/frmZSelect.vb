@@ -225,17 +225,17 @@ CancelClicked:
         If chkInteractive.CheckState = System.Windows.Forms.CheckState.Unchecked Then bAsync = True
 
         Call AddLogEntry("Starting ChildProcess")
-        StartNewApp(strEXE, strCmd, True, False, bAsync)
+        Dim pConverter As Process = StartNewApp(strEXE, strCmd, True, False, bAsync)
 
         Call AddLogEntry("Start Monitoring:" & sLogFile)
         Dim sMsg As String
-        ' Polls every 5 seconds until the converter writes its log file. Progress is traced
-        ' through AddLogEntry, so the report file shows how long each wait took.
+        ' Polls every 5 seconds until the converter writes its log file or ends without one.
+        ' Progress is traced through AddLogEntry, so the report file shows how long each wait took.
         Do
             Call AddLogEntry("Sleep")
             PauseForSecs(5)
             Call AddLogEntry("Wake")
-        Loop While Not (IO.File.Exists(sLogFile))
+        Loop While Not (IO.File.Exists(sLogFile)) And Not pConverter.HasExited
         Call AddLogEntry("Continue")
 
         strCmd = strCmd

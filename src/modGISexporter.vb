@@ -234,10 +234,10 @@ Module modGISexporter
                         If (PBInStr(xpValue, ".JPG") > 0) Or (PBInStr(xpValue, ".BMP") > 0) Then
                             sourceStr = strSourceFolder & "\" & xpValue
                             targetStr = strTargetFolder & "\" & xpValue
-                            ' With DontCopy set, bCopyIt is False, so every matched photo
-                            ' takes the else branch and goes to the missing list.
-                            If (PBfileexist(sourceStr) > 0) And (sourceStr <> targetStr) And bCopyIt = True Then
-                                PBcopy(sourceStr, targetStr)
+                            ' With DontCopy set, bCopyIt is False, so a photo that is there is
+                            ' left in place; only a photo that is not there is missing.
+                            If (PBfileexist(sourceStr) > 0) Then
+                                If (sourceStr <> targetStr) And bCopyIt = True Then PBcopy(sourceStr, targetStr)
                                 If iMapper <> -1 Then
                                     PrintLine(iMapper, VEnt.XProperties(0).Value & "," & targetStr)
                                 End If
@@ -344,9 +344,9 @@ Module modGISexporter
             ExtractBoxCoords = strCommand
             Exit Function
         End If
-        ' Takes the text from just after "?BOX" and drops the last character before the
-        ' closing "?": with "?BOX" at 1 and "?" at 14 this reads 8 characters from position 5.
-        Temp = Mid(strCommand, i1 + 4, (i2 - i1) - 5)
+        ' Takes the text between "?BOX" and the closing "?": with "?BOX" at 1 and "?" at 14 this
+        ' reads 9 characters from position 5.
+        Temp = Mid(strCommand, i1 + 4, (i2 - i1) - 4)
         gptLL.x = nef(0, Temp)
         gptLL.y = nef(1, Temp)
         gptUR.x = nef(2, Temp)

@@ -21,7 +21,7 @@ Module modGRPstyling
             Exit Sub
         End If
 
-        Dim lDefault As Integer
+        Dim lDefault As Integer = -1
 
         ' Keys are read as 1, 2, 3 and so on; the first missing or empty key ends the list, so a
         ' gap in numbering hides every later entry.
@@ -30,6 +30,7 @@ Module modGRPstyling
             If strLayer = "" Then Exit Do
 
             lstStyle.Add(Replace(strLayer, ",", vbTab))
+            If UCase(PButils.ef(0, strLayer)) = "DEFAULT" Then lDefault = i
             i = i + 1
         Loop Until False
 
@@ -154,7 +155,7 @@ Module modGRPstyling
         ' Row mode stacks one text per field, each 1.1 text heights below the last, so a height of
         ' 2 steps down 2.2 units.
         If bRows Then
-            For i = 0 To GetCharCount(strFields, ",")
+            For i = 0 To GetCharCount(strValues, ",")
 
                 If bPrefix Then
                     strT = ef(i, strFields) & ":" & ef(i, strValues)
@@ -353,6 +354,7 @@ Module modGRPstyling
                     Case "VDPOINT"
                         myPoint = myFig
                         insertionPt = myPoint.insertionPoint
+                        If dDefTextHgt = -1 Then dTxtHgt = 1 Else dTxtHgt = dDefTextHgt
                         bAddText = True
 
                     Case "VDINSERT"

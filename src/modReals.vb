@@ -66,7 +66,7 @@ Module modReals
             ' Each matched figure moves to the strNewFeature layer, which becomes the active
             ' layer.
             myFig.LayerName = vdSafeLayer(VD, strNewFeature).LayerName
-
+            If strFields = "" Then Continue For
 
             For i = 0 To GetCharCount(strFields, ",")
                 strOLD = PButils.pf(0, PButils.ef(i, strFields))

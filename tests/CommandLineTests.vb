@@ -16,6 +16,8 @@ Public Class CommandLineTests
         Dim iFiles As Integer = Directory.GetFiles(d).Length
         RunProgram("IMPORT " & d & "\x.TXT", Settings(d))
         Assert.Equal(iFiles, Directory.GetFiles(d).Length)
+        ' A converter that fails before writing its log ends the wait all the same.
+        RunProgram("IMPORT " & d & "\none.MXD", Settings(d))
     End Sub
 
     <Fact>
@@ -34,6 +36,10 @@ Public Class CommandLineTests
         RunProgram(d & "\job1.SHP", Settings(d))
         Assert.True(File.Exists(d & "\job1\photo2.JPG"))
         Assert.False(File.Exists(d & "\job1\MissingPhotos.LST"))
+        ' Left in place, the photos there are neither missing nor unmapped.
+        RunProgram(d & "\job1.SHP", Settings(d, "[PHOTO]", "DontCopy=1", "[THIRD]", "SSE=1"))
+        Assert.False(File.Exists(d & "\job1\MissingPhotos.LST"))
+        Assert.Equal({"P1," & d & "\photo1.JPG", "P2," & d & "\photo2.JPG"}, File.ReadAllLines(d & "\job1.CSV"))
     End Sub
 
 End Class

@@ -83,7 +83,8 @@ Public Class ConversionTests
         WriteLines(d & "\mm.VDF",
             "POLYLINE|TOPO|400000,300000 400040,300000 400040,300040 400000,300040|1|TOID=1000000041355|THEME=Buildings|MAKE=Manmade|DESCGROUP=Building|MPOLY=1",
             "POLYLINE|TOPO|400010,300010 400020,300010 400020,300020 400010,300020|1|TOID=1000000041356|THEME=Buildings|MAKE=Manmade|DESCGROUP=Building|ISHOLE=1",
-            "POLYLINE|TOPO|400100,300000 400150,300000|0|TOID=5|THEMES=Water|MAKE=Natural|DESCGROUP=Inland Water")
+            "POLYLINE|TOPO|400100,300000 400150,300000|0|TOID=5|THEMES=Water|MAKE=Natural|DESCGROUP=Inland Water",
+            "POLYLINE|TOPO|400200,300000 400250,300000|0|TOID=6|DESCGROUP=Minor Road")
         Convert(d & "\mm.VDF", d & "\out\mm.GRP")
         Dim tiles As List(Of Tile) = ReadTiles(d & "\out")
         Dim recs As List(Of TileRecord) = AllRecords(tiles)
@@ -91,6 +92,7 @@ Public Class ConversionTests
         Assert.Equal({10000, 41355, 3, 0, 4}, {building.ID1, building.ID2, building.Theme, building.Make, building.FeatureCode})
         Dim water As TileRecord = recs.First(Function(r) Near(r.Points(0), 400100, 300000))
         Assert.Equal({0, 5, 5, 1, 9}, {water.ID1, water.ID2, water.Theme, water.Make, water.FeatureCode})
+        Assert.Equal(25, CInt(recs.First(Function(r) Near(r.Points(0), 400200, 300000)).FeatureCode))
         ' Closed shapes become areas: the outline a multipolygon with one hole, and the hole in
         ' the same area tile; the open line is no area.
         Dim areas As List(Of Tile) = tiles.FindAll(Function(t) t.Name.EndsWith("A.PMM"))
@@ -110,14 +112,15 @@ Public Class ConversionTests
         Dim recs As List(Of TileRecord) = AllRecords(ReadTiles(d & "\out"))
         ' Open lines take the line colour (Green 3) plus 16 for hatched; closed ones the area
         ' colour (Cyan 5) plus 32 for spot; an unknown colour is make 1 with the mobile styling
-        ' entry's number as feature code; a skipped layer is left out.
+        ' entry's number as feature code; a skipped layer is left out; a layer with no row takes
+        ' the DEFAULT one (Blue 4, spot).
         Assert.Equal(19, CInt(recs.Single(Function(r) Near(r.Points(0), 400000, 300000)).Make))
         Assert.Equal(19, CInt(recs.Single(Function(r) Near(r.Points(0), 400200, 300200)).Make))
         Assert.Equal(37, CInt(recs.Single(Function(r) Near(r.Points(0), 400010, 300010)).Make))
         Dim tree As TileRecord = recs.Single(Function(r) Near(r.Points(0), 400398, 300400))
         Assert.Equal({1, 2}, {CInt(tree.Make), CInt(tree.FeatureCode)})
         Assert.DoesNotContain(recs, Function(r) Near(r.Points(0), 400300, 300300))
-        Assert.Equal(0, CInt(recs.Single(Function(r) r.Text = "High Street").Make))
+        Assert.Equal(36, CInt(recs.Single(Function(r) r.Text = "High Street").Make))
     End Sub
 
     <Fact>
@@ -149,7 +152,7 @@ Public Class ConversionTests
         Assert.Equal({"***," & "64,NAME,SIZE,".PadRight(58), "Main,150".PadRight(62), "Spur".PadRight(62)}, File.ReadAllLines(d & "\out\pipes.LAY"))
         Dim recs As List(Of TileRecord) = AllRecords(ReadTiles(d & "\out"))
         Assert.Equal(2, CInt(recs.Single(Function(r) Near(r.Points(0), 400000, 300000)).Make))
-        Assert.Equal(0, CInt(recs.Single(Function(r) Near(r.Points(0), 400000, 300100)).Make))
+        Assert.Equal(36, CInt(recs.Single(Function(r) Near(r.Points(0), 400000, 300100)).Make))
     End Sub
 
     <Fact>
