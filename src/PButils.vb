@@ -247,9 +247,9 @@ Module PButils
         Dim hStdError As Integer
     End Structure
     Public Structure RECT
-        Dim Left_Renamed As Integer
+        Dim Left As Integer
         Dim Top As Integer
-        Dim Right_Renamed As Integer
+        Dim Right As Integer
         Dim Bottom As Integer
     End Structure
     Private Const SW_SHOWNORMAL As Short = 1
@@ -831,11 +831,11 @@ eh:
         SERIALGenericExtractFieldLONG = Mid(TextLine, pos + 1, nextpos - pos - 1)
         nLastPos = nextpos
     End Function
-    Public Function MakeSafeString(ByRef str_Renamed As String) As String
-        MakeSafeString = Replace(str_Renamed, ",", "-comma-")
+    Public Function MakeSafeString(ByRef str As String) As String
+        MakeSafeString = Replace(str, ",", "-comma-")
     End Function
-    Public Function MakeDangerString(ByRef str_Renamed As String) As String
-        MakeDangerString = Replace(str_Renamed, "-comma-", ",")
+    Public Function MakeDangerString(ByRef str As String) As String
+        MakeDangerString = Replace(str, "-comma-", ",")
     End Function
     Public Function ExtractField(ByRef fieldnum As Short, ByRef TextLine As String) As String
         ExtractField = GenericExtractField(fieldnum, TextLine, ",")
@@ -851,25 +851,25 @@ eh:
         nef = Val(GenericExtractField(fieldnum, TextLine, ","))
         On Error GoTo 0
     End Function
-    Public Function Lenef(ByRef fieldnum As Short, ByRef str_Renamed As String) As Short
+    Public Function Lenef(ByRef fieldnum As Short, ByRef str As String) As Short
         Dim pos As Short
         Dim i As Short
         Dim nextpos As Short
         Dim delim As String
-        If Len(str_Renamed) = 0 Then Exit Function
+        If Len(str) = 0 Then Exit Function
         delim = ","
         If fieldnum = 0 Then
-            Lenef = InStr(1, str_Renamed, delim) - 1
-            If Lenef = -1 Then Lenef = Len(str_Renamed)
+            Lenef = InStr(1, str, delim) - 1
+            If Lenef = -1 Then Lenef = Len(str)
         Else
             Lenef = -1
             pos = 0
             For i = 1 To fieldnum
-                pos = InStr(pos + 1, str_Renamed, delim)
+                pos = InStr(pos + 1, str, delim)
                 If pos = 0 Then Exit Function
             Next i
-            nextpos = InStr(pos + 1, str_Renamed, delim)
-            If nextpos = 0 Then nextpos = Len(str_Renamed) + 1
+            nextpos = InStr(pos + 1, str, delim)
+            If nextpos = 0 Then nextpos = Len(str) + 1
             Lenef = nextpos - pos - 1
         End If
     End Function
@@ -993,66 +993,66 @@ eh:
         SetWindowPosNT(hwnd, HWND_NOTOPMOST, 0, 0, 0, 0, SWP_NOMOVE Or SWP_NOSIZE)
         On Error GoTo 0
     End Sub
-    Public Function AnyDigits(ByRef str_Renamed As String) As Boolean
+    Public Function AnyDigits(ByRef str As String) As Boolean
         Dim n As Short
         Dim i As Short
-        n = Len(str_Renamed)
+        n = Len(str)
         AnyDigits = False
         For i = 1 To n
-            If Asc(Mid(str_Renamed, i, 1)) >= 48 And Asc(Mid(str_Renamed, i, 1)) < 58 Then
+            If Asc(Mid(str, i, 1)) >= 48 And Asc(Mid(str, i, 1)) < 58 Then
                 AnyDigits = True
                 Exit For
             End If
         Next i
     End Function
-    Public Function RemoveDigits(ByRef str_Renamed As String) As String
+    Public Function RemoveDigits(ByRef str As String) As String
         Dim n As Short
         Dim i As Short
-        n = Len(str_Renamed)
+        n = Len(str)
         RemoveDigits = ""
         For i = 1 To n
-            If Asc(Mid(str_Renamed, i, 1)) < 48 Or Asc(Mid(str_Renamed, i, 1)) > 57 Then RemoveDigits = RemoveDigits & Mid(str_Renamed, i, 1)
+            If Asc(Mid(str, i, 1)) < 48 Or Asc(Mid(str, i, 1)) > 57 Then RemoveDigits = RemoveDigits & Mid(str, i, 1)
         Next i
     End Function
-    Public Function isdigit(ByRef str_Renamed As String) As Boolean
+    Public Function isdigit(ByRef str As String) As Boolean
         isdigit = True
-        If Asc(Mid(str_Renamed, 1, 1)) < 48 Or Asc(Mid(str_Renamed, 1, 1)) > 57 Then isdigit = False
+        If Asc(Mid(str, 1, 1)) < 48 Or Asc(Mid(str, 1, 1)) > 57 Then isdigit = False
     End Function
-    Public Function isAlphaNum(ByRef str_Renamed As String) As Boolean
+    Public Function isAlphaNum(ByRef str As String) As Boolean
         isAlphaNum = False
-        If Asc(Mid(str_Renamed, 1, 1)) >= 48 And Asc(Mid(str_Renamed, 1, 1)) <= 57 Then isAlphaNum = True
-        If Asc(Mid(str_Renamed, 1, 1)) >= 65 And Asc(Mid(str_Renamed, 1, 1)) <= 90 Then isAlphaNum = True
-        If Asc(Mid(str_Renamed, 1, 1)) >= 97 And Asc(Mid(str_Renamed, 1, 1)) <= 122 Then isAlphaNum = True
+        If Asc(Mid(str, 1, 1)) >= 48 And Asc(Mid(str, 1, 1)) <= 57 Then isAlphaNum = True
+        If Asc(Mid(str, 1, 1)) >= 65 And Asc(Mid(str, 1, 1)) <= 90 Then isAlphaNum = True
+        If Asc(Mid(str, 1, 1)) >= 97 And Asc(Mid(str, 1, 1)) <= 122 Then isAlphaNum = True
     End Function
-    Public Function isalpha(ByRef str_Renamed As String) As Boolean
+    Public Function isalpha(ByRef str As String) As Boolean
         isalpha = False
-        If Asc(Mid(str_Renamed, 1, 1)) >= 65 And Asc(Mid(str_Renamed, 1, 1)) <= 90 Then isalpha = True
-        If Asc(Mid(str_Renamed, 1, 1)) >= 97 And Asc(Mid(str_Renamed, 1, 1)) <= 122 Then isalpha = True
+        If Asc(Mid(str, 1, 1)) >= 65 And Asc(Mid(str, 1, 1)) <= 90 Then isalpha = True
+        If Asc(Mid(str, 1, 1)) >= 97 And Asc(Mid(str, 1, 1)) <= 122 Then isalpha = True
     End Function
-    Public Function AllDigits(ByRef str_Renamed As String) As Boolean
+    Public Function AllDigits(ByRef str As String) As Boolean
         Dim n As Short
         Dim i As Short
-        n = Len(str_Renamed)
+        n = Len(str)
         AllDigits = True
         For i = 1 To n
-            If Asc(Mid(str_Renamed, i, 1)) < 48 Or Asc(Mid(str_Renamed, i, 1)) >= 58 Then
-                If Mid(str_Renamed, i, 1) <> "." And Mid(str_Renamed, i, 1) <> "-" Then
+            If Asc(Mid(str, i, 1)) < 48 Or Asc(Mid(str, i, 1)) >= 58 Then
+                If Mid(str, i, 1) <> "." And Mid(str, i, 1) <> "-" Then
                     AllDigits = False
                     Exit For
                 End If
             End If
         Next i
     End Function
-    Public Function GetStringNumber(ByRef str_Renamed As String) As String
+    Public Function GetStringNumber(ByRef str As String) As String
         Dim iStart As Short, i As Short
         Dim n As Short
         Dim iEnd As Short
         Dim iSpace As Short
-        n = Len(str_Renamed)
+        n = Len(str)
         iStart = 1
         iEnd = -1
         For i = n To 1 Step -1
-            If Asc(Mid(str_Renamed, i, 1)) >= 48 And Asc(Mid(str_Renamed, i, 1)) < 58 Then
+            If Asc(Mid(str, i, 1)) >= 48 And Asc(Mid(str, i, 1)) < 58 Then
                 If iEnd = -1 Then iEnd = i
             Else
                 If Not (iEnd = -1) Then
@@ -1061,13 +1061,13 @@ eh:
                 End If
             End If
         Next i
-        iSpace = InStr(str_Renamed, " ")
+        iSpace = InStr(str, " ")
         If iSpace > 0 And iSpace < iStart Then
             GetStringNumber = ""
         ElseIf iEnd = -1 Then
             GetStringNumber = ""
         Else
-            GetStringNumber = Mid(str_Renamed, iStart, iEnd - iStart + 1)
+            GetStringNumber = Mid(str, iStart, iEnd - iStart + 1)
         End If
     End Function
     Public Function fn(ByRef d As Object) As String
@@ -1103,14 +1103,14 @@ eh:
             If bNeg Then dfn = "-" & dfn
         End If
     End Function
-    Public Function fixedstr(ByVal str_Renamed As String, ByRef l As Short) As String
+    Public Function fixedstr(ByVal str As String, ByRef l As Short) As String
         If l > 0 Then
-            fixedstr = Mid(str_Renamed & Space(l), 1, l)
+            fixedstr = Mid(str & Space(l), 1, l)
         ElseIf l < 0 Then
             l = l * -1
-            fixedstr = Right(Space(l) & str_Renamed, l)
+            fixedstr = Right(Space(l) & str, l)
         Else
-            fixedstr = str_Renamed
+            fixedstr = str
         End If
     End Function
     Public Sub PB_AppExit()
@@ -1203,18 +1203,18 @@ eh:
             strName = Dir()
         Loop
     End Function
-    Public Function GetCharCount(ByRef str_Renamed As String, ByRef chr_Renamed As String) As Short
+    Public Function GetCharCount(ByRef str As String, ByRef sChar As String) As Short
         Dim pos As Integer
         GetCharCount = 0
         pos = 0
-        pos = InStr(pos + 1, str_Renamed, chr_Renamed)
+        pos = InStr(pos + 1, str, sChar)
         Do While pos > 0
             GetCharCount = GetCharCount + 1
-            pos = InStr(pos + 1, str_Renamed, chr_Renamed)
+            pos = InStr(pos + 1, str, sChar)
         Loop
     End Function
-    Public Function fl(ByRef str_Renamed As String, ByRef l As Short) As String
-        fl = Left(str_Renamed & Space(l), l)
+    Public Function fl(ByRef str As String, ByRef l As Short) As String
+        fl = Left(str & Space(l), l)
     End Function
     Public Function PBInStr(ByVal str1 As String, ByVal str2 As String) As Short
         PBInStr = InStr(UCase(str1), UCase(str2))
@@ -1564,14 +1564,14 @@ EndLoop:
     Public Function pt2str(ByRef pt As pt3d) As String
         pt2str = PButils.fn(pt.x) & "," & PButils.fn(pt.y) & "," & PButils.fn(pt.z)
     End Function
-    Public Function str2pt(ByRef str_Renamed As String) As pt3d
+    Public Function str2pt(ByRef str As String) As pt3d
         Dim nField As Short
         nField = 0
-        str2pt.x = nef(nField, str_Renamed)
+        str2pt.x = nef(nField, str)
         nField = 1
-        str2pt.y = nef(nField, str_Renamed)
+        str2pt.y = nef(nField, str)
         nField = 2
-        str2pt.z = nef(nField, str_Renamed)
+        str2pt.z = nef(nField, str)
     End Function
     Public Sub SetTranslucent(ByRef ThehWnd As Integer, ByRef nTrans As Short)
         Dim i As Integer
@@ -1583,20 +1583,20 @@ EndLoop:
 eh:
         MsgBox(Err.Description & " Source : " & Err.Source)
     End Sub
-    Public Function MonthName_Renamed(ByRef m As Short) As String
+    Public Function ShortMonthName(ByRef m As Short) As String
         Select Case m
-            Case 1 : MonthName_Renamed = "JAN"
-            Case 2 : MonthName_Renamed = "FEB"
-            Case 3 : MonthName_Renamed = "MAR"
-            Case 4 : MonthName_Renamed = "APR"
-            Case 5 : MonthName_Renamed = "MAY"
-            Case 6 : MonthName_Renamed = "JUN"
-            Case 7 : MonthName_Renamed = "JUL"
-            Case 8 : MonthName_Renamed = "AUG"
-            Case 9 : MonthName_Renamed = "SEP"
-            Case 10 : MonthName_Renamed = "OCT"
-            Case 11 : MonthName_Renamed = "NOV"
-            Case 12 : MonthName_Renamed = "DEC"
+            Case 1 : ShortMonthName = "JAN"
+            Case 2 : ShortMonthName = "FEB"
+            Case 3 : ShortMonthName = "MAR"
+            Case 4 : ShortMonthName = "APR"
+            Case 5 : ShortMonthName = "MAY"
+            Case 6 : ShortMonthName = "JUN"
+            Case 7 : ShortMonthName = "JUL"
+            Case 8 : ShortMonthName = "AUG"
+            Case 9 : ShortMonthName = "SEP"
+            Case 10 : ShortMonthName = "OCT"
+            Case 11 : ShortMonthName = "NOV"
+            Case 12 : ShortMonthName = "DEC"
         End Select
     End Function
     Public Function VeryLongDate(ByRef strVal As String) As String
@@ -1611,7 +1611,7 @@ eh:
         dtVal = CDate(strVal)
         strDay = VB6.Format(Day(dtVal), "00")
         m = Month(dtVal)
-        strMonth = MonthName_Renamed(m)
+        strMonth = ShortMonthName(m)
         ShortDate = strDay & strMonth
     End Function
     Public Function ShortDateYear(ByRef strVal As String) As Object
@@ -1622,7 +1622,7 @@ eh:
         dtVal = CDate(strVal)
         strDay = VB6.Format(Day(dtVal), "00")
         m = Month(dtVal)
-        strMonth = MonthName_Renamed(m)
+        strMonth = ShortMonthName(m)
         strYear = Year(dtVal)
         ShortDateYear = strDay & strMonth & strYear
         On Error GoTo 0
@@ -1656,14 +1656,14 @@ eh:
     End Function
 
     Public Function WSFormat(ByRef Num As Object, ByRef dp As Short) As String
-        Dim Format_Renamed As String
+        Dim strFormat As String
         Dim i As Short
         For i = 1 To dp
-            Format_Renamed = Format_Renamed & "0"
+            strFormat = strFormat & "0"
         Next i
-        If Len(Format_Renamed) > 0 Then Format_Renamed = "." & Format_Renamed
-        Format_Renamed = "0" & Format_Renamed
-        WSFormat = VB6.Format(Num, Format_Renamed)
+        If Len(strFormat) > 0 Then strFormat = "." & strFormat
+        strFormat = "0" & strFormat
+        WSFormat = VB6.Format(Num, strFormat)
     End Function
     Public Function ComputeCrc32(ByVal item As String, Optional ByVal Seed As Integer = -306674912, Optional ByVal Precondition As Integer = -1) As Integer
         ' Computes the CRC (Cycle Redundancy Checksum) of an vb String (32 bit CRC)
@@ -1749,7 +1749,7 @@ eh:
         Dim cTrim As Short
         WSTrimLeft = sString
         On Error GoTo 0
-Loop_Renamed:
+TrimAgain:
         nLen = Len(WSTrimLeft)
         For j = 1 To Len(sTrim)
             cTrim = Asc(Mid(sTrim, j))
@@ -1762,7 +1762,7 @@ Loop_Renamed:
         Next j
         If Len(WSTrimLeft) = 0 Then Exit Function
         If Len(WSTrimLeft) = nLen Then Exit Function
-        GoTo Loop_Renamed
+        GoTo TrimAgain
     End Function
     Public Function StripNulls(ByRef item As String) As String
         Dim i As Short
@@ -1773,9 +1773,9 @@ Loop_Renamed:
             StripNulls = item
         End If
     End Function
-    Public Function strcat(ByRef str_Renamed As String, ByRef l As Short)
-        If l < 0 Then l = Len(str_Renamed) + l
-        If l > 0 Then strcat = Mid(str_Renamed, 1, l)
+    Public Function strcat(ByRef str As String, ByRef l As Short)
+        If l < 0 Then l = Len(str) + l
+        If l > 0 Then strcat = Mid(str, 1, l)
     End Function
     Public Function chkNull(ByRef s As Object) As String
         'ysCHKNUL  Convert a "DBNull" to an emtpy string, otherwise leave it afone.
@@ -1843,20 +1843,20 @@ Loop_Renamed:
         ReadSingleLineFile = LineInput(i)
         FileClose(i)
     End Function
-    Public Function gt(ByVal str_Renamed As String) As String
+    Public Function gt(ByVal str As String) As String
         Dim h As Short
         Dim nLen As Short
         Dim str2 As String
         Dim bFound As Boolean
         bFound = False
-        gt = str_Renamed
-        str_Renamed = str_Renamed & "|||"
-        nLen = Len(str_Renamed)
+        gt = str
+        str = str & "|||"
+        nLen = Len(str)
         h = PBOpen(gstrLangFile, pbRDONLY, False)
         If h = -1 Then GoTo CREATEFILE
         Do
             str2 = LineInput(h)
-            If Mid(str2, 1, nLen) = str_Renamed Then
+            If Mid(str2, 1, nLen) = str Then
                 gt = Mid(str2, nLen + 1)
                 bFound = True
             End If
@@ -1865,7 +1865,7 @@ Loop_Renamed:
         If bFound Then Exit Function
 CREATEFILE:
         h = PBOpen(gstrLangFile, pbAPPEND)
-        PrintLine(h, str_Renamed & gt)
+        PrintLine(h, str & gt)
         FileClose(h)
     End Function
     Public Function GetLocaleSuffix() As String

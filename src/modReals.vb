@@ -14,12 +14,12 @@ Module modReals
     ''' Only 8-digit strings change, read as year, month, day: 12345678 becomes 78/56/1234. Anything
     ''' else is returned unchanged.
     ''' </summary>
-    Private Function ValidateDate(ByRef str_Renamed As String) As String
-        If AllDigits(str_Renamed) And Len(str_Renamed) = 8 Then
+    Private Function ValidateDate(ByRef str As String) As String
+        If AllDigits(str) And Len(str) = 8 Then
 
-            ValidateDate = Mid(str_Renamed, 7, 2) & "/" & Mid(str_Renamed, 5, 2) & "/" & Mid(str_Renamed, 1, 4)
+            ValidateDate = Mid(str, 7, 2) & "/" & Mid(str, 5, 2) & "/" & Mid(str, 1, 4)
         Else
-            ValidateDate = str_Renamed
+            ValidateDate = str
         End If
     End Function
 
