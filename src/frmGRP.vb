@@ -479,7 +479,7 @@ Retry:
         ' drawing units and radians here.
         th = mmText.iHgt / 10
 
-        ang = mmText.iOrien / 10 / 57.2957795130823
+        ang = mmText.iOrien / 10 / RADIAN
         txloc = mmText.Position
         ' Anchors shift the origin across the baseline by a fraction of the height. Centred
         ' anchors also shift back along the baseline by half an estimated text length, and right
@@ -925,7 +925,7 @@ Retry:
             mmText.Position.y = CDbl(v(1))
             ' For example, a height of 2.5 is stored as 25, and an orientation of pi/2 as 900.
             mmText.iHgt = Int(hgt * 10)
-            mmText.iOrien = dOrien * 57.2957795130823 * 10
+            mmText.iOrien = dOrien * RADIAN * 10
 
             ' Multi-field text is written one comma-separated part per line, each a text height
             ' below the last. This applies only where orientation was not derived from an open
@@ -1255,7 +1255,7 @@ Retry:
                     mmText.Position.y = CDbl(myText.InsertionPoint(1))
                     mmText.iHgt = Int(myText.Height * 10)
                     dRot = NormaliseRotation(myText.Rotation)
-                    mmText.iOrien = dRot * 57.2957795130823 * 10   'MM uses degree*10
+                    mmText.iOrien = dRot * RADIAN * 10   'MM uses degree*10
                     ' Any other justification keeps anchor -1, which only applies the common
                     ' height shift.
                     If myText.HorJustify = 6 And myText.VerJustify = 100 Then iAnchor = 9    'Assume Left Bykt
