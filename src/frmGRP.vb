@@ -984,21 +984,20 @@ Retry:
     ''' A style row is one [LAYERS] entry of the styling, split by tab: layer, insert colour, line
     ''' colour, area colour, hatched, spot, skip. Rows are lstStyles indexes.
     ''' </summary>
-    Private Function grdStyles_get_TextMatrix(ByVal iRow As Integer, ByVal iCol As Integer) As String
+    Private Function GetStyleCell(ByVal iRow As Integer, ByVal iCol As Integer) As String
         If iRow < 0 Or iRow >= lstStyles.Count Then Return ""
         Return GenericExtractField(iCol, lstStyles(iRow), vbTab)
     End Function
 
     ''' <summary>
-    ''' The first row from iRow whose column iCol holds sLayer (b1: case counts, b2: the whole text),
-    ''' or -1.
+    ''' The first row from iRow whose column iCol holds sLayer (the whole text, or its start), or -1.
     ''' </summary>
-    Private Function grdStyles_get_FindRow(ByVal sLayer As String, ByVal iRow As Integer, ByVal iCol As Integer, ByVal b1 As Boolean, ByVal b2 As Boolean) As String
+    Private Function FindStyleRow(ByVal sLayer As String, ByVal iRow As Integer, ByVal iCol As Integer, ByVal bMatchCase As Boolean, ByVal bWholeText As Boolean) As Integer
         Dim sCell As String
         For i As Integer = iRow To lstStyles.Count - 1
-            sCell = grdStyles_get_TextMatrix(i, iCol)
-            If Not b1 Then sCell = UCase(sCell) : sLayer = UCase(sLayer)
-            If sCell = sLayer Or (Not b2 And Mid(sCell, 1, Len(sLayer)) = sLayer) Then Return i
+            sCell = GetStyleCell(i, iCol)
+            If Not bMatchCase Then sCell = UCase(sCell) : sLayer = UCase(sLayer)
+            If sCell = sLayer Or (Not bWholeText And Mid(sCell, 1, Len(sLayer)) = sLayer) Then Return i
         Next
         Return -1
     End Function
@@ -1020,24 +1019,24 @@ Retry:
         ElseIf myFig.Type = "VDLINE" Then
             col = 2
         End If
-        mmHeader.inxMake = strTocolinx(grdStyles_get_TextMatrix(inxBKStyle, col))
+        mmHeader.inxMake = strTocolinx(GetStyleCell(inxBKStyle, col))
 
         ' An unknown colour name falls back to make 1 and takes the feature code from the entry's
         ' position in the mobile styling data.
         If mmHeader.inxMake = 255 Then   'unk col lookup table in LAY file
             mmHeader.inxMake = 1 'natural is the current default MM L1 file
-            mmHeader.inxFeatureCode = FindMobileStyleEntry(grdStyles_get_TextMatrix(inxBKStyle, col))
+            mmHeader.inxFeatureCode = FindMobileStyleEntry(GetStyleCell(inxBKStyle, col))
         Else
             mmHeader.inxFeatureCode = 0
         End If
         ' Flags are added as bits on top of the make: 16 for hatched and 32 for spot.
-        If Val(grdStyles_get_TextMatrix(inxBKStyle, 4)) = -1 Then
+        If Val(GetStyleCell(inxBKStyle, 4)) = -1 Then
             mmHeader.inxMake = mmHeader.inxMake + 16    'Under CE/Hatched
         End If
-        If Val(grdStyles_get_TextMatrix(inxBKStyle, 5)) = -1 Then
+        If Val(GetStyleCell(inxBKStyle, 5)) = -1 Then
             mmHeader.inxMake = mmHeader.inxMake + 32    'SPOT CE
         End If
-        If Val(grdStyles_get_TextMatrix(inxBKStyle, 6)) = -1 Then
+        If Val(GetStyleCell(inxBKStyle, 6)) = -1 Then
             bSkip = True
         End If
     End Sub
@@ -1116,7 +1115,7 @@ Retry:
             Dim str As String
 
 
-            iStyleInx = grdStyles_get_FindRow(myFig.LayerName, 0, 0, False, True)  'note we've fiddled this to set if both typein and typein+nostyle are found
+            iStyleInx = FindStyleRow(myFig.LayerName, 0, 0, False, True)  'note we've fiddled this to set if both typein and typein+nostyle are found
             If iStyleInx > 0 Then
                 '23/12/04 ... we must match empty records to stop screens from clashing in GRPSms
                 '                if BOTH empty refs on one side or the other side is NULL (or has sreensize=2(guide type record))
@@ -1125,10 +1124,10 @@ Retry:
                 'wheeze , the mix of Find if Qbf exists or Find if not Qbfattrib exists gets messy if you extract on a revised query
                 'for below we just say
 
-                If grdStyles_get_TextMatrix(iStyleInx, 1) = "" And grdStyles_get_TextMatrix(iStyleInx, 2) = "" And grdStyles_get_TextMatrix(iStyleInx, 3) = "" And Val(grdStyles_get_TextMatrix(iStyleInx, 6)) <> -1 Then iStyleInx = -1
+                If GetStyleCell(iStyleInx, 1) = "" And GetStyleCell(iStyleInx, 2) = "" And GetStyleCell(iStyleInx, 3) = "" And Val(GetStyleCell(iStyleInx, 6)) <> -1 Then iStyleInx = -1
             End If
             If iStyleInx = -1 Then
-                iStyleInx = grdStyles_get_FindRow("DEFAULT", 0, 0, False, True)
+                iStyleInx = FindStyleRow("DEFAULT", 0, 0, False, True)
             End If
             ' Type and make are reset per figure so a skipped or unhandled figure cannot inherit
             ' the previous figure's values.
@@ -1580,8 +1579,8 @@ skiprec:
 
     Private Function GetLayerProp() As String
         If lstStyles.Count < 2 Then Exit Function
-        If Mid(grdStyles_get_TextMatrix(1, 0), 1, 3) = "***" Then
-            GetLayerProp = Mid(grdStyles_get_TextMatrix(1, 0), 13)
+        If Mid(GetStyleCell(1, 0), 1, 3) = "***" Then
+            GetLayerProp = Mid(GetStyleCell(1, 0), 13)
         End If
 
     End Function
