@@ -458,9 +458,9 @@ Retry:
 
         'Not a good method, relies on file pointer,not random
         Seek(f, LOF(f) + 1)
-        Dim icrap As Short
-        icrap = 1 'Control flag value 
-        FilePut(f, icrap)
+        Dim iControlFlag As Short
+        iControlFlag = 1 'Control flag value 
+        FilePut(f, iControlFlag)
         FilePut(f, ID)
         FileClose(f)
         Return rc

@@ -413,13 +413,13 @@ CancelClicked:
         Dim iMatches As Short
         Dim iLayerCts As Short
         Dim ilayer As Short
-        Dim ihev As Short
-        Dim ihevCts As Short
+        Dim iTag As Short
+        Dim iTagCts As Short
         Dim strLayerdef As String
         Dim strName As String
         Dim strTags As String
         Dim strWild As String
-        Dim strHeavens As String
+        Dim strTag As String
         Dim strJustAltName As String
         Dim strPNGfile As String
         Dim sPROBLEM As String
@@ -435,17 +435,17 @@ CancelClicked:
             strLayerdef = GenericExtractField(ilayer, strImageDefList, "\")
             strName = GenericExtractField(0, strLayerdef, "=")
             strTags = GenericExtractField(1, strLayerdef, "=")
-            ihevCts = GetCharCount(strTags, ",")
+            iTagCts = GetCharCount(strTags, ",")
             ' Target Backgroundset create
             strJustAltName = strGRPFolder & "\" & strName
             PBmkdir(strJustAltName)
             sPAGES = ""
-            For ihev = 0 To ihevCts
-                strHeavens = ef(ihev, strTags)
-                strWild = strXMLFolder & "\" & strHeavens & "*.PNG"
+            For iTag = 0 To iTagCts
+                strTag = ef(iTag, strTags)
+                strWild = strXMLFolder & "\" & strTag & "*.PNG"
                 iMatches = GetFileCount(strWild, FileAttribute.Normal)
-                If iMatches = 1 Then strPNGfile = GetFirstMatchingFile(strWild) : sPAGES = sPAGES & filenameonly(strPNGfile) & "*" Else sPROBLEM = "Problem Processing:" & strLayerdef & vbNewLine & "at section:" & strHeavens & vbNewLine & "Non unique Matches:" & iMatches & vbNewLine
-            Next ihev
+                If iMatches = 1 Then strPNGfile = GetFirstMatchingFile(strWild) : sPAGES = sPAGES & filenameonly(strPNGfile) & "*" Else sPROBLEM = "Problem Processing:" & strLayerdef & vbNewLine & "at section:" & strTag & vbNewLine & "Non unique Matches:" & iMatches & vbNewLine
+            Next iTag
             If sPAGES <> "" Then
             End If
 

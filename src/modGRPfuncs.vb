@@ -97,15 +97,15 @@ Module modGRPfuncs
         Dim sDestinFolder As String
         Dim sFname As String = ""
         Dim iErr As Short
-        Dim tmp As Short
+        Dim iPass As Short
         Dim sGrpdtl As mmFileHeader_type
         Dim sPMPgrp As PMPgroup
-        Dim idotpos As Short
+        Dim iSlashPos As Short
         Dim gfIndex As Short
         Dim sLatestDirectory As String
         Dim sPrefix As String
 
-        tmp = 0
+        iPass = 0
 
         ' A dot means DestinDir already names the group file. Otherwise the file is named after
         ' the last folder in upper case, or LandLine when there is no backslash.
@@ -114,9 +114,9 @@ Module modGRPfuncs
             DestinDir = directorynameonly(DestinDir)
         Else
             sDestinFolder = "LandLine"
-            idotpos = InStrRev(DestinDir, "\")
-            If idotpos > 0 Then
-                sDestinFolder = UCase(Mid(DestinDir, idotpos + 1))
+            iSlashPos = InStrRev(DestinDir, "\")
+            If iSlashPos > 0 Then
+                sDestinFolder = UCase(Mid(DestinDir, iSlashPos + 1))
             End If
 
             If subFolder <> "" Then
@@ -129,7 +129,7 @@ Module modGRPfuncs
 
         ' Remove any old group file so AddGROUPInfo starts a fresh total record.
         PBkill(destgrp)
-        For tmp = 1 To 3
+        For iPass = 1 To 3
             'get the info in the A.PMM file
 
             sLatestDirectory = DestinDir
@@ -141,7 +141,7 @@ Module modGRPfuncs
                 sTestFile = UCase(sLatestDirectory) & "\" & UCase(sf)
                 ' Three passes order the entries: A, then T, then L and R. InStr matches anywhere
                 ' in the uppercased path, so a name such as DATA.PMM also matches the A.PMM pass.
-                If (tmp = 1 And InStr(sTestFile, "A.PMM") > 0) Or (tmp = 2 And InStr(sTestFile, "T.PMM") > 0) Or (tmp = 3 And (InStr(sTestFile, "L.PMM") > 0 Or InStr(sTestFile, "R.PMM") > 0)) Then
+                If (iPass = 1 And InStr(sTestFile, "A.PMM") > 0) Or (iPass = 2 And InStr(sTestFile, "T.PMM") > 0) Or (iPass = 3 And (InStr(sTestFile, "L.PMM") > 0 Or InStr(sTestFile, "R.PMM") > 0)) Then
                     'addgroup into group file
                     gfIndex = PBOpen(sLatestDirectory & "\" & sf, 64, True)
                     FileGet(gfIndex, sGrpdtl)
@@ -254,7 +254,7 @@ Module modGRPfuncs
         Dim iErr As Short
         Dim tmp As Short
         Dim sGrpdtl As PMPgroup
-        Dim idotpos As Short
+        Dim iSlashPos As Short
         Dim gfIndex As Short
 
         tmp = 0
@@ -264,9 +264,9 @@ Module modGRPfuncs
             DestinDir = directorynameonly(DestinDir)
         Else
             sDestinFolder = "LandLine"
-            idotpos = InStrRev(DestinDir, "\")
-            If idotpos > 0 Then
-                sDestinFolder = UCase(Mid(DestinDir, idotpos + 1))
+            iSlashPos = InStrRev(DestinDir, "\")
+            If iSlashPos > 0 Then
+                sDestinFolder = UCase(Mid(DestinDir, iSlashPos + 1))
             End If
 
             destgrp = DestinDir & "\" & sDestinFolder & ".GRP"
@@ -317,7 +317,7 @@ Module modGRPfuncs
         Dim sPmmPath As String
         Dim sCshFile As String
         Dim index As Integer
-        Dim idotpos As Short
+        Dim iNullPos As Short
         Dim gfindexout As Short
         Dim strTempFile As String
         Dim i As Integer
@@ -347,9 +347,9 @@ Module modGRPfuncs
             FileGet(gfIndex, pmpgp)
             sPmmName = pmpgp.wszName
             ' Records whose 40-char name has no Chr(0) are skipped.
-            idotpos = InStr(sPmmName, Chr(0))
-            If idotpos > 0 Then
-                sPmmName = Mid(sPmmName, 1, idotpos - 1)
+            iNullPos = InStr(sPmmName, Chr(0))
+            If iNullPos > 0 Then
+                sPmmName = Mid(sPmmName, 1, iNullPos - 1)
                 sCshFile = sPmmPath & "\" & ExtensionChange(sPmmName, "CSH")
 
                 'check if the file exists, if so, write to the new grp file
@@ -503,7 +503,7 @@ lb:
         Dim FileIndex As Short
         Dim BagIndex As Short
         Dim Bagdtl As binBag_type
-        Dim idotpos As Short
+        Dim iNullPos As Short
 
 
         strFileToAdd = GetBagName(strfolder)
@@ -515,10 +515,10 @@ lb:
             Seek(BagIndex, index * Len(Bagdtl) + 1)
             FileGet(BagIndex, Bagdtl)
             If index = 0 Then lDirEnd = Bagdtl.fStart
-            idotpos = InStr(Bagdtl.strFile, Chr(0))
-            If idotpos < 2 Then Exit Do
-            If idotpos > 0 Then
-                Bagdtl.strFile = Mid(Bagdtl.strFile, 1, idotpos - 1)
+            iNullPos = InStr(Bagdtl.strFile, Chr(0))
+            If iNullPos < 2 Then Exit Do
+            If iNullPos > 0 Then
+                Bagdtl.strFile = Mid(Bagdtl.strFile, 1, iNullPos - 1)
             End If
             Seek(BagIndex, Bagdtl.fStart + 1)
             buffer = Space(Bagdtl.fLen)
