@@ -1686,18 +1686,18 @@ eh:
             xcrc = i
             For j = 7 To 0 Step -1
                 ' Do not use "xcrc >> 1" since it propagates the most significant bit
-                temp1 = (CType(xcrc, Integer) And CType(&HFFFFFFFE, Integer)) \ 2 ' right shift one bit
-                temp1 = temp1 And Not (CType(&H80000000, Integer))
+                temp1 = (xcrc And &HFFFFFFFE) \ 2 ' right shift one bit
+                temp1 = temp1 And Not &H80000000
 
-                temp2 = (CType(xcrc, Integer) And CType(&H1, Integer))
+                temp2 = xcrc And &H1
 
                 If (temp2 = 1) Then
-                    xcrc = CType(temp1 Xor Seed, Integer)
+                    xcrc = temp1 Xor Seed
                 Else
-                    xcrc = CType(temp1, Integer)
+                    xcrc = temp1
                 End If
             Next
-            crc32Table(i) = CType(xcrc, Integer)
+            crc32Table(i) = xcrc
         Next
 
         '-- Computing CRC32 for the item
@@ -1707,11 +1707,11 @@ eh:
         For n = 1 To Len(item)
             byteItem = CType(Asc(Mid(item, n, 1)), Byte)
             ' Do not use "unsigned right shift" since the inputs may be negative values
-            temp1 = (CType(xcrc, Integer) And CType(&HFFFFFF00, Integer)) \ &H100 ' right shift 8 bits
-            temp1 = temp1 And CType(&HFFFFFF, Integer) ' fix the leading zeros
+            temp1 = (xcrc And &HFFFFFF00) \ &H100 ' right shift 8 bits
+            temp1 = temp1 And &HFFFFFF ' fix the leading zeros
 
-            temp2 = (CType(xcrc, Integer) And CType(&HFF, Integer)) Xor byteItem
-            xcrc = CType(temp1 Xor crc32Table(temp2), Integer)
+            temp2 = (xcrc And &HFF) Xor byteItem
+            xcrc = temp1 Xor crc32Table(temp2)
         Next
         ' we return a int as result of the CRC32
         '-- Returning crc32
