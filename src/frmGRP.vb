@@ -145,7 +145,7 @@ Retry:
 
         ' Tries up to four opens with a one second pause between failures, and returns -1 if all
         ' of them fail.
-        OpenFileNum = PButils.PBOpen(strFileName, 32, False)
+        OpenFileNum = PButils.PBOpen(strFileName, pbBINWR, False)
         If OpenFileNum = -1 Then
             PauseForSecs(1)
             inx = inx + 1
@@ -1336,7 +1336,7 @@ skiprec:
         Dim myLay As vdLayer
         Dim tf As Short, inx As Short
         Dim str As String = ExtensionChange(strGRP, "LAY")
-        tf = PBOpen(str, 8, True)
+        tf = PBOpen(str, pbTRUNC, True)
         For Each myLay In VD.ActiveDocument.Layers
             PrintLine(tf, myLay.LayerName)
             ' Each layer's label is its 0-based line in the LAY file, which is then used as the
@@ -1468,7 +1468,7 @@ skiprec:
         Dim strOptimisedDef As String
         Dim xp As vdXProperty
         Dim sval As String
-        lTf = PBOpen(ExtensionChange(strGRP, "LAY"), 8, True)
+        lTf = PBOpen(ExtensionChange(strGRP, "LAY"), pbTRUNC, True)
         For Each myFig In VD.ActiveDocument.Entities
             If isOptimisedLayer((myFig.LayerName), strOptimisedDef) Then
                 str = ExtractOptimisedDBLine(myFig.XProperties, strOptimisedDef)
@@ -1593,7 +1593,7 @@ skiprec:
         mobstylfile = INIutils.GetINI("MOBILESTYLING", "FILE")
         If mobstylfile = "" Then Exit Function
         If Not PButils.PBfileexist(mobstylfile) > 0 Then Exit Function
-        read = PBOpen(mobstylfile, 2, True)
+        read = PBOpen(mobstylfile, pbRDONLY, True)
         tString = InputString(read, LOF(read))
         FileClose(read)
         ' The leading CrLf lets FindMobileStyleEntry find the first entry the same way as the
@@ -1656,7 +1656,7 @@ skiprec:
         Dim f As Short
         Dim natostr As String
         Dim writeboot As Boolean
-        f = PBOpen(TMPdir & "\VDFreport.txt", 4, True)
+        f = PBOpen(TMPdir & "\VDFreport.txt", pbAPPEND, True)
         PrintLine(f, ShortTime(Now) & " " & sMsg)
         FileClose(f)
     End Sub

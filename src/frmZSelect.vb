@@ -268,7 +268,7 @@ CancelClicked:
         sLogFile = TMPdir & "\VDFreport.txt"
 		' The file is opened and closed for every entry, so lines written before the process is
 		' killed in btnGo_Click are already on disk.
-		iFile = PBOpen(sLogFile, 4, True)
+		iFile = PBOpen(sLogFile, pbAPPEND, True)
         PrintLine(iFile, ShortTime(Now) & " " & sMsg)
 		FileClose(iFile)
     End Sub

@@ -48,7 +48,7 @@ Module modGISexporter
     Public Sub CreateATP(ByRef ATPFile As String, ByRef myFig As VDProLib5.vdFigure)
         Dim i As Short, hndle As Short
         PBmkdir(directorynameonly(ATPFile))
-        hndle = PBOpen(ATPFile, 8, True)
+        hndle = PBOpen(ATPFile, pbTRUNC, True)
         PrintLine(hndle, "[26,09]")
         If myFig.XProperties.Count > 0 Then
             For i = 0 To myFig.XProperties.Count - 1
@@ -90,7 +90,7 @@ Module modGISexporter
 
         Dim myFig As VDProLib5.vdFigure
         PBmkdir(directorynameonly(ATPFile))
-        hndle = PBOpen(ATPFile, 8, True)
+        hndle = PBOpen(ATPFile, pbTRUNC, True)
         PrintLine(hndle, "[26,09]")
         iFieldCnt = 0
         For Each myFig In mySel
@@ -222,7 +222,7 @@ Module modGISexporter
 
         If GetINI("THIRD", "SSE", "") = "1" Then
             strMappingCSV = strTargetFolder & "\" & strJobName & ".CSV"
-            iMapper = PBOpen(strMappingCSV, 8, True)
+            iMapper = PBOpen(strMappingCSV, pbTRUNC, True)
         End If
         gstrMissingPhotos = ""
         For Each VEnt In VD.ActiveDocument.Entities
@@ -272,7 +272,7 @@ Module modGISexporter
             Exit Function
         End If
         Dim hndle As Short
-        hndle = PBOpen(strATPfile, 2, True)
+        hndle = PBOpen(strATPfile, pbRDONLY, True)
         If hndle = -1 Then Exit Function
         Do
             ATPinput = LineInput(hndle)
@@ -295,7 +295,7 @@ Module modGISexporter
         If PBfileexist(strATP) > 0 Then Exit Sub
         If GetINI("GENERICIN", "GenATP", "") <> "1" Then Exit Sub
         If MsgBox("Generate ATP For " & jfn(strATP), MsgBoxStyle.YesNo) <> MsgBoxResult.Yes Then Exit Sub
-        hndle = PBOpen(strATP, 8, True)
+        hndle = PBOpen(strATP, pbTRUNC, True)
         PrintLine(hndle, "[26,09]")
         For i = 1 To iFieldCnt
             ' Names are fixed to 12 characters and lengths to two digits, e.g. length 20 gives
@@ -331,7 +331,7 @@ Module modGISexporter
         Dim hndle As Short
         ' An empty log path turns logging off; the file is opened and closed for each line.
         If sLog = "" Then Exit Sub
-        hndle = PBOpen(sLog, 4, True)
+        hndle = PBOpen(sLog, pbAPPEND, True)
         PrintLine(hndle, ShortDate(Now) & " " & ShortTime(Now) & ": " & sLine)
         FileClose(hndle)
     End Sub
@@ -362,11 +362,11 @@ Module modGISexporter
             chkForDataMapping = strATPfile
             Exit Function
         End If
-        Dim XOThndle As Short = PBOpen(strXOTfile, 2, True)
+        Dim XOThndle As Short = PBOpen(strXOTfile, pbRDONLY, True)
         ' Returns Nothing rather than the ATP path when either file cannot be opened, so
         ' callers must handle an empty result.
         If XOThndle = -1 Then Exit Function
-        Dim ATXhndle As Short = PBOpen(strATXfile, 8, True)
+        Dim ATXhndle As Short = PBOpen(strATXfile, pbTRUNC, True)
 
         If ATXhndle = -1 Then
             FileClose(XOThndle)

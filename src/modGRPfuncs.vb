@@ -40,7 +40,7 @@ Module modGRPfuncs
 
         Debug.Print("limits " & filenameonly(pmpfile) & " " & minE & "," & minN & " to " & maxE & "," & maxN)
         gf = grpfile
-        gfIndex = PBOpen(gf, 32, True)
+        gfIndex = PBOpen(gf, pbBINWR, True)
         ' A new group file first gets record 1 with inverted extents, so the first real extent
         ' replaces them. Record 1 always holds the group total, and entries follow from record 2.
         If LOF(gfIndex) = 0 Then
@@ -143,7 +143,7 @@ Module modGRPfuncs
                 ' in the uppercased path, so a name such as DATA.PMM also matches the A.PMM pass.
                 If (iPass = 1 And InStr(sTestFile, "A.PMM") > 0) Or (iPass = 2 And InStr(sTestFile, "T.PMM") > 0) Or (iPass = 3 And (InStr(sTestFile, "L.PMM") > 0 Or InStr(sTestFile, "R.PMM") > 0)) Then
                     'addgroup into group file
-                    gfIndex = PBOpen(sLatestDirectory & "\" & sf, 64, True)
+                    gfIndex = PBOpen(sLatestDirectory & "\" & sf, pbBINRD, True)
                     FileGet(gfIndex, sGrpdtl)
                     FileClose(gfIndex)
                     With sGrpdtl
@@ -162,11 +162,11 @@ Module modGRPfuncs
         ' If a BME file sits beside the group file, fields 0 to 3 of its first line replace the
         ' accumulated total as min x, min y, max x and max y.
         If PBfileexist(ExtensionChange(destgrp, "BME")) > 0 Then
-            gfIndex = PBOpen(ExtensionChange(destgrp, "BME"), 2, True)
+            gfIndex = PBOpen(ExtensionChange(destgrp, "BME"), pbRDONLY, True)
             If gfIndex <> -1 Then
                 sFname = LineInput(gfIndex)
                 FileClose(gfIndex)
-                gfIndex = PBOpen(destgrp, 32, True)
+                gfIndex = PBOpen(destgrp, pbBINWR, True)
                 If gfIndex <> -1 Then
                     FileGet(gfIndex, sPMPgrp)
                     With sPMPgrp.min
@@ -291,7 +291,7 @@ Module modGRPfuncs
                 sTestFile = DestinDir & "\" & sf & "\" & sf & ".GRP"
                 If PBfileexist(sTestFile) > 0 Then
                     'addgroup into group file
-                    gfIndex = PBOpen(sTestFile, 64, True)
+                    gfIndex = PBOpen(sTestFile, pbBINRD, True)
                     FileGet(gfIndex, sGrpdtl)
                     FileClose(gfIndex)
 
@@ -329,8 +329,8 @@ Module modGRPfuncs
         PBkill(strGRP)
 
         sPmmPath = directorynameonly(strGRP)
-        gfIndex = PBOpen(strTempFile, 32, True)
-        gfindexout = PBOpen(strGRP, 32, True)
+        gfIndex = PBOpen(strTempFile, pbBINWR, True)
+        gfindexout = PBOpen(strGRP, pbBINWR, True)
         'get new GRP totals by adding the .GRP to a record
         'add togther the totals for the stuced PMM files
         FileGet(gfIndex, newGPtot)
@@ -418,7 +418,7 @@ Module modGRPfuncs
 
         ' Any error, including a count past the Short range, returns 0.
         On Error GoTo lb
-        sAdd = Dir(strWild & "\*.*", 0)
+        sAdd = Dir(strWild & "\*.*", FileAttribute.Normal)
         Do While sAdd <> ""
             If isBagContent(sAdd) Then
                 GetBagContentFileCount = GetBagContentFileCount + 1
@@ -456,7 +456,7 @@ lb:
         i = GetBagContentFileCount(strfolder)
 
         'write the .BAG
-        BagIndex = PBOpen(strBagName, 32, True)
+        BagIndex = PBOpen(strBagName, pbBINWR, True)
         ' Reserve the empty directory slots first so the first packed file starts right after the
         ' directory.
         For j = 0 To i - 1
@@ -466,7 +466,7 @@ lb:
         index = 0
         Do While strFileToAdd <> ""
             If isBagContent(strFileToAdd) Then
-                FileIndex = PBOpen(strfolder & "\" & strFileToAdd, 64, True)
+                FileIndex = PBOpen(strfolder & "\" & strFileToAdd, pbBINRD, True)
 
                 ' The Chr(0) lets UnGroupBag find where the name ends inside the 20-char field.
                 Bagdtl.strFile = Mid(strFileToAdd, 1, Len(strFileToAdd)) & Chr(0)
@@ -507,7 +507,7 @@ lb:
 
 
         strFileToAdd = GetBagName(strfolder)
-        BagIndex = PBOpen(strFileToAdd, 64, True)
+        BagIndex = PBOpen(strFileToAdd, pbBINRD, True)
         ' There is no stored entry count: the directory runs up to the first file's data, whose
         ' offset the first record holds. A record whose name is empty or has no Chr(0) also ends it.
         Dim lDirEnd As Integer
@@ -526,7 +526,7 @@ lb:
             ' Names holding path separators or other invalid characters are skipped, so every
             ' extracted file is written directly in strfolder. index still moves past them.
             If IsPlainFileName(Bagdtl.strFile) Then
-                FileIndex = PBOpen(Trim(strfolder & "\" & Bagdtl.strFile), 32, True)
+                FileIndex = PBOpen(Trim(strfolder & "\" & Bagdtl.strFile), pbBINWR, True)
                 FilePut(FileIndex, buffer)
                 FileClose(FileIndex)
             End If
