@@ -1524,19 +1524,19 @@ skiprec:
     End Function
 
     Private Sub ConvertToGRP(ByRef strGRP As String)
-        Dim o1 As Object
-        Dim o3 As pt2d, o4 As pt2d
+        Dim vExtents As Object
+        Dim ptMin As pt2d, ptMax As pt2d
         ' -1 means no output file is open.
         o = -1
         sf = 1
-        o1 = VD.ActiveDocument.GetBoundExtends   'CURR FILE
-        o3.x = o1(0) * sf : o3.y = o1(1) * sf
-        o4.x = o1(2) * sf : o4.y = o1(3) * sf
+        vExtents = VD.ActiveDocument.GetBoundExtends   'CURR FILE
+        ptMin.x = vExtents(0) * sf : ptMin.y = vExtents(1) * sf
+        ptMax.x = vExtents(2) * sf : ptMax.y = vExtents(3) * sf
         ' These extents feed ReDefineDefaultCellSize, and the version is copied into every new
         ' file header.
         mmFileHeader.Version = 2
-        mmFileHeader.min = o3
-        mmFileHeader.max = o4
+        mmFileHeader.min = ptMin
+        mmFileHeader.max = ptMax
 
 
         giDataMode = DecideDataMode()
